@@ -28,6 +28,8 @@ Public Class CreateTests
     ' 0.006 minutes of latitude between the points below: 0.0001 degrees, which the program's
     ' spherical distance (60 * 1.1515 statute miles of 1.609344 km a degree) makes 11.119 m.
     Private Shared ReadOnly StepMetres As Double = 0.0001 * 60 * 1.1515 * 1.609344 * 1000
+    ' The same step with the 4 m climb between the second and the third point.
+    Private Shared ReadOnly Step3DMetres As Double = Math.Sqrt(StepMetres ^ 2 + 4 ^ 2)
 
     <Test>
     Public Sub CreateLogMergesTheSeriesInOrder()
@@ -53,8 +55,7 @@ Public Class CreateTests
         ' The first distance is reported on the third sample, between the second and the third.
         Dim row = rows(3).Split(","c)
         Assert.That(String.Join(",", row.Take(7)), Iz.EqualTo("12:35:19.200,-151.210000000,-33.869000000,356.00,20.00,336.00,56.00"))
-        Dim step3D = Math.Sqrt(StepMetres ^ 2 + 4 ^ 2)
-        Dim expected = {StepMetres, StepMetres / 0.1, StepMetres / 0.01, step3D, step3D / 0.1, step3D / 0.01}
+        Dim expected = {StepMetres, StepMetres / 0.1, StepMetres / 0.01, Step3DMetres, Step3DMetres / 0.1, Step3DMetres / 0.01}
         For column = 0 To 5
             Assert.That(Double.Parse(row(7 + column), CultureInfo.InvariantCulture), Iz.EqualTo(expected(column)).Within(0.02 * (1 + column Mod 3)))
         Next
@@ -116,8 +117,7 @@ Public Class CreateTests
         Dim data = points(2).Parent.Descendants(KmlNs + "Data").ToDictionary(Function(d) d.Attribute("name").Value, Function(d) d.Value.Trim())
         Assert.That(data("UTC"), Iz.EqualTo("12:35:19.200"))
         Assert.That(data("Height"), Iz.EqualTo(thirdHeight & " m"))
-        Dim step3D = Math.Sqrt(StepMetres ^ 2 + 4 ^ 2)
-        Dim expected = {StepMetres / 0.1, step3D / 0.1, StepMetres / 0.01, step3D / 0.01}
+        Dim expected = {StepMetres / 0.1, Step3DMetres / 0.1, StepMetres / 0.01, Step3DMetres / 0.01}
         Dim names = {"2D_Speed", "3D Speed", "2D_ACC", "3D ACC"}
         For n = 0 To 3
             Assert.That(Double.Parse(data(names(n)).Replace(" m/sec", ""), CultureInfo.InvariantCulture), Iz.EqualTo(expected(n)).Within(0.05 * (1 + n \ 2)), names(n))
