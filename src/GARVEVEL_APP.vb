@@ -2856,9 +2856,9 @@ Public Class GARVEVEL_APP
         Dim theta As Double
         theta = lon1 - lon2
         distance = Math.Sin(deg2rad(lat1)) * Math.Sin(deg2rad(lat2)) + Math.Cos(deg2rad(lat1)) * Math.Cos(deg2rad(lat2)) * Math.Cos(deg2rad(theta))
-        ' Math.Acos returns NaN for arguments outside -1..1. Rounding can produce such a value
-        ' when the two points coincide.
-        distance = Math.Acos(distance)
+        ' Rounding can lift the sum just above 1 when the two points coincide, and Math.Acos
+        ' returns NaN above 1, so the sum is kept within 1.
+        distance = Math.Acos(Math.Min(distance, 1))
         distance = rad2deg(distance)
         distance = distance * 60 * 1.1515
         ' "K" scales to kilometres and "N" to nautical miles; any other unit leaves statute miles.

@@ -178,6 +178,17 @@ Public Class RuleTests
     End Sub
 
     <Test>
+    Public Sub StandingStillGivesZeroMotion()
+        ' At 33° 52.1340' S the cosine law's sum for two coinciding points rounds above 1.
+        Form.CheckBox_МА.Checked = False
+        WriteLog(20, Enumerable.Range(0, 5).Select(Function(n) Gga("123519." & n & "00", "3352.1340,S", "15112.5520,W", "35.0", "47.0")).ToArray())
+        Press(Form.Button_TXT, "GDL_0020.LOG", "GDL_0020.LOG")
+        Dim rows = File.ReadAllLines(Output("MERGED_0.TXT")).Skip(1).ToArray()
+        Assert.That(rows.Length, Iz.EqualTo(5))
+        Assert.That(rows.Select(Function(row) String.Join(",", row.Split(","c).Skip(7))), Iz.All.EqualTo("0.00,0.00,0.00,0.00,0.00,0.00"))
+    End Sub
+
+    <Test>
     Public Sub BasicAltitudeBoxTakesOnlyNumbers()
         Form.TextBox_BasicAltitude.Text = "-12.5"
         Assert.That(Form.TextBox_BasicAltitude.Text, Iz.EqualTo("-12.5"))
