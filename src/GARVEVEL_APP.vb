@@ -950,8 +950,7 @@ Public Class GARVEVEL_APP
                 Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
-                    sw.Close()
-                    Exit Sub
+                    Exit For
                 End If
                 ' Each written line is one coordinate tuple inside the coordinates element opened
                 ' by WriteStartKML.
@@ -1234,8 +1233,7 @@ Public Class GARVEVEL_APP
                 Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
-                    sw.Close()
-                    Exit Sub
+                    Exit For
                 End If
                 For j = 0 To linecount - 1
                     line = sr.ReadLine().Trim()
@@ -1516,8 +1514,7 @@ Public Class GARVEVEL_APP
                 Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
-                    sw.Close()
-                    Exit Sub
+                    Exit For
                 End If
                 For j = 0 To linecount - 1
                     line = sr.ReadLine().Trim()
@@ -1909,8 +1906,7 @@ Public Class GARVEVEL_APP
                 Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
-                    sw.Close()
-                    Exit Sub
+                    Exit For
                 End If
                 For j = 0 To linecount - 1
                     line = sr.ReadLine().Trim()
@@ -2274,8 +2270,7 @@ Public Class GARVEVEL_APP
                 Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
-                    sw.Close()
-                    Exit Sub
+                    Exit For
                 End If
                 For j = 0 To linecount - 1
                     line = sr.ReadLine().Trim()
@@ -2555,8 +2550,7 @@ Public Class GARVEVEL_APP
                 Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
-                    sw.Close()
-                    Exit Sub
+                    Exit For
                 End If
                 For j = 0 To linecount - 1
                     line = sr.ReadLine().Trim()

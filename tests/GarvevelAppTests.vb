@@ -188,6 +188,27 @@ Public Class RuleTests
         Assert.That(rows.Select(Function(row) String.Join(",", row.Split(","c).Skip(7))), Iz.All.EqualTo("0.00,0.00,0.00,0.00,0.00,0.00"))
     End Sub
 
+    <TestCase("Button_KML", "MERGED_3D_0.KML")>
+    <TestCase("Button_KMZ", "MERGED_3D_0.KMZ")>
+    Public Sub EmptyFileEndsTheSeriesAndTheTrackIsFinished(button As String, name As String)
+        Form.CheckBox_МА.Checked = False
+        WriteLog(30, Gga("123519.000", "4807.0380,N", "01131.0000,E", "545.4", "47.0"), Gga("123519.100", "4807.0440,N", "01131.0000,E", "547.4", "47.0"))
+        WriteLog(31)
+        WriteLog(32, Gga("123519.200", "4807.0500,N", "01131.0000,E", "551.4", "47.0"))
+        Press(Form.Controls(button), "GDL_0030.LOG", "GDL_0032.LOG")
+        Assert.That(Report(), Does.EndWith("Append GDL_0030.LOG ... OK" & vbCrLf & name & " ... OK" & vbCrLf))
+        Assert.That(Directory.GetFiles(Output("")).Select(Function(f) Path.GetFileName(f)), Iz.EqualTo({name}))
+        Dim kml As XDocument
+        If name.EndsWith(".KML") Then
+            kml = XDocument.Load(Output(name))
+        Else
+            Using zip = ZipFile.OpenRead(Output(name)), stream = zip.GetEntry("MERGED_3D_0.KML").Open()
+                kml = XDocument.Load(stream)
+            End Using
+        End If
+        Assert.That(Tuples(kml.Descendants(KmlNs + "LineString").Single().Element(KmlNs + "coordinates")), Iz.EqualTo({"11.516666667,48.117300000,545.40", "11.516666667,48.117400000,547.40"}))
+    End Sub
+
     <Test>
     Public Sub BasicAltitudeBoxTakesOnlyNumbers()
         Form.TextBox_BasicAltitude.Text = "-12.5"
