@@ -437,12 +437,15 @@ Public Class GARVEVEL_APP
     ''' </summary>
     Public Sub MergeToLogFile()
         For i = StartFileNumber To EndFileNumber
+            ' Declared outside the Try so that the catch can close the file, and the output, when a
+            ' step fails; the output then keeps what was written before the failure.
+            Dim sr As StreamReader = Nothing
             Try
                 ' File names are rebuilt with at least four digits: 7 becomes "GDL_0007.LOG",
                 ' while 12345 stays "GDL_12345.LOG". A series named without the zero padding is
                 ' not found here, even though the existence check passed.
                 TempFileName = "GDL_" + i.ToString("D4") + ".LOG"
-                Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
+                sr = New StreamReader(StartFilePath & "\" & TempFileName)
                 ' Each file is read twice: once whole to count its lines, then line by line
                 ' through sr. The loop below relies on the count matching the number of lines
                 ' ReadLine returns.
@@ -468,6 +471,8 @@ Public Class GARVEVEL_APP
                 TextBox_Data.AppendText("Append " + TempFileName + " ... OK")
                 TextBox_Data.AppendText(vbNewLine)
             Catch e As Exception
+                If sr IsNot Nothing Then sr.Close()
+                sw.Close()
                 TextBox_Data.AppendText("Append " + TempFileName + " ... ERROR")
                 TextBox_Data.AppendText(vbNewLine)
                 TextBox_Data.AppendText("Stop")
@@ -559,9 +564,10 @@ Public Class GARVEVEL_APP
 
 
         For i = StartFileNumber To EndFileNumber
+            Dim sr As StreamReader = Nothing
             Try
                 TempFileName = "GDL_" + i.ToString("D4") + ".LOG"
-                Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
+                sr = New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
                     sw.Close()
@@ -583,6 +589,8 @@ Public Class GARVEVEL_APP
                 TextBox_Data.AppendText("Append " + TempFileName + " ... OK")
                 TextBox_Data.AppendText(vbNewLine)
             Catch e As Exception
+                If sr IsNot Nothing Then sr.Close()
+                sw.Close()
                 TextBox_Data.AppendText("Append " + TempFileName + " ... ERROR")
                 TextBox_Data.AppendText(vbNewLine)
                 TextBox_Data.AppendText("Stop")
@@ -945,9 +953,10 @@ Public Class GARVEVEL_APP
         previous_3D_acc_speed = 0
         current_3D_acc_speed = 0
         For i = StartFileNumber To EndFileNumber
+            Dim sr As StreamReader = Nothing
             Try
                 TempFileName = "GDL_" + i.ToString("D4") + ".LOG"
-                Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
+                sr = New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
                     Exit For
@@ -966,6 +975,8 @@ Public Class GARVEVEL_APP
                 TextBox_Data.AppendText("Append " + TempFileName + " ... OK")
                 TextBox_Data.AppendText(vbNewLine)
             Catch e As Exception
+                If sr IsNot Nothing Then sr.Close()
+                sw.Close()
                 TextBox_Data.AppendText("Append " + TempFileName + " ... ERROR")
                 TextBox_Data.AppendText(vbNewLine)
                 TextBox_Data.AppendText("Stop")
@@ -1228,9 +1239,10 @@ Public Class GARVEVEL_APP
         current_3D_acc_speed = 0
 
         For i = StartFileNumber To EndFileNumber
+            Dim sr As StreamReader = Nothing
             Try
                 TempFileName = "GDL_" + i.ToString("D4") + ".LOG"
-                Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
+                sr = New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
                     Exit For
@@ -1247,6 +1259,8 @@ Public Class GARVEVEL_APP
                 TextBox_Data.AppendText("Append " + TempFileName + " ... OK")
                 TextBox_Data.AppendText(vbNewLine)
             Catch e As Exception
+                If sr IsNot Nothing Then sr.Close()
+                sw.Close()
                 TextBox_Data.AppendText("Append " + TempFileName + " ... ERROR")
                 TextBox_Data.AppendText(vbNewLine)
                 TextBox_Data.AppendText("Stop")
@@ -1509,9 +1523,10 @@ Public Class GARVEVEL_APP
         ' covers every non-blank line.
         measurment_number = 0
         For i = StartFileNumber To EndFileNumber
+            Dim sr As StreamReader = Nothing
             Try
                 TempFileName = "GDL_" + i.ToString("D4") + ".LOG"
-                Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
+                sr = New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
                     Exit For
@@ -1531,6 +1546,8 @@ Public Class GARVEVEL_APP
                 TextBox_Data.AppendText("Append " + TempFileName + " ... OK")
                 TextBox_Data.AppendText(vbNewLine)
             Catch e As Exception
+                If sr IsNot Nothing Then sr.Close()
+                sw.Close()
                 TextBox_Data.AppendText("Append " + TempFileName + " ... ERROR")
                 TextBox_Data.AppendText(vbNewLine)
                 TextBox_Data.AppendText("Stop")
@@ -1901,9 +1918,10 @@ Public Class GARVEVEL_APP
         ReDim points_string(0)
         measurment_number = 0
         For i = StartFileNumber To EndFileNumber
+            Dim sr As StreamReader = Nothing
             Try
                 TempFileName = "GDL_" + i.ToString("D4") + ".LOG"
-                Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
+                sr = New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
                     Exit For
@@ -1921,6 +1939,8 @@ Public Class GARVEVEL_APP
                 TextBox_Data.AppendText("Append " + TempFileName + " ... OK")
                 TextBox_Data.AppendText(vbNewLine)
             Catch e As Exception
+                If sr IsNot Nothing Then sr.Close()
+                sw.Close()
                 TextBox_Data.AppendText("Append " + TempFileName + " ... ERROR")
                 TextBox_Data.AppendText(vbNewLine)
                 TextBox_Data.AppendText("Stop")
@@ -2265,9 +2285,10 @@ Public Class GARVEVEL_APP
         previous_3D_acc_speed = 0
         current_3D_acc_speed = 0
         For i = StartFileNumber To EndFileNumber
+            Dim sr As StreamReader = Nothing
             Try
                 TempFileName = "GDL_" + i.ToString("D4") + ".LOG"
-                Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
+                sr = New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
                     Exit For
@@ -2284,6 +2305,8 @@ Public Class GARVEVEL_APP
                 TextBox_Data.AppendText("Append " + TempFileName + " ... OK")
                 TextBox_Data.AppendText(vbNewLine)
             Catch e As Exception
+                If sr IsNot Nothing Then sr.Close()
+                sw.Close()
                 TextBox_Data.AppendText("Append " + TempFileName + " ... ERROR")
                 TextBox_Data.AppendText(vbNewLine)
                 TextBox_Data.AppendText("Stop")
@@ -2545,9 +2568,10 @@ Public Class GARVEVEL_APP
         ReDim points_string(0)
         measurment_number = 0
         For i = StartFileNumber To EndFileNumber
+            Dim sr As StreamReader = Nothing
             Try
                 TempFileName = "GDL_" + i.ToString("D4") + ".LOG"
-                Dim sr As New StreamReader(StartFilePath & "\" & TempFileName)
+                sr = New StreamReader(StartFilePath & "\" & TempFileName)
                 linecount = System.IO.File.ReadAllLines(StartFilePath & "\" & TempFileName).Length 'Check how many line has the file
                 If (linecount = 0) Then
                     Exit For
@@ -2565,6 +2589,8 @@ Public Class GARVEVEL_APP
                 TextBox_Data.AppendText("Append " + TempFileName + " ... OK")
                 TextBox_Data.AppendText(vbNewLine)
             Catch e As Exception
+                If sr IsNot Nothing Then sr.Close()
+                sw.Close()
                 TextBox_Data.AppendText("Append " + TempFileName + " ... ERROR")
                 TextBox_Data.AppendText(vbNewLine)
                 TextBox_Data.AppendText("Stop")

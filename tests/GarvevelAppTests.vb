@@ -155,6 +155,16 @@ Public Class RuleTests
         WriteLog(3, "$GPGGA,3")
         Press(Form.Button_LOG, "GDL_0001.LOG", "GDL_0003.LOG")
         Assert.That(Report(), Does.EndWith("Append GDL_0001.LOG ... OK" & vbCrLf & "Append GDL_0002.LOG ... ERROR" & vbCrLf & "Stop" & vbCrLf))
+        Assert.That(File.ReadAllLines(Output("MERGED_0.LOG")), Iz.EqualTo({"$GPGGA,1"}))
+    End Sub
+
+    <Test>
+    Public Sub BrokenSentenceStopsTheMergeAndKeepsTheRowsBefore()
+        ' A logger switched off while writing leaves its last sentence cut short.
+        WriteLog(1, Gga("123519.000", "4807.0380,N", "01131.0000,E", "545.4", "47.0"), Gga("123519.100", "4807.0440,N", "01131.0000,E", "547.4", "47.0"), "$GPGGA,123519.200,4807.05")
+        Press(Form.Button_TXT, "GDL_0001.LOG", "GDL_0001.LOG")
+        Assert.That(Report(), Does.EndWith("Append GDL_0001.LOG ... ERROR" & vbCrLf & "Stop" & vbCrLf))
+        Assert.That(File.ReadAllLines(Output("MERGED_0.TXT")).Select(Function(row) row.Split(","c)(0)), Iz.EqualTo({"Time(UTC)", "12:35:19.000", "12:35:19.100"}))
     End Sub
 
     <Test>
