@@ -378,15 +378,24 @@ Public Class GARVEVEL_APP
     ''' <summary>
     ''' Takes the series number from each name by removing "GDL_" and ".LOG" with a case-sensitive
     ''' Replace, so "GDL_0012.LOG" gives 12. Any other leftover text, including a lower-case
-    ''' extension, makes Integer.Parse throw, and the exception leaves this sub.
+    ''' extension, makes Integer.Parse throw, and the catch reports a file order error.
     ''' </summary>
     Public Sub Check_File_Order()
-        temp_string = StartFileName.Replace("GDL_", "")
-        temp_string = temp_string.Replace(".LOG", "")
-        StartFileNumber = Integer.Parse(temp_string)
-        temp_string = EndFileName.Replace("GDL_", "")
-        temp_string = temp_string.Replace(".LOG", "")
-        EndFileNumber = Integer.Parse(temp_string)
+        Try
+            temp_string = StartFileName.Replace("GDL_", "")
+            temp_string = temp_string.Replace(".LOG", "")
+            StartFileNumber = Integer.Parse(temp_string)
+            temp_string = EndFileName.Replace("GDL_", "")
+            temp_string = temp_string.Replace(".LOG", "")
+            EndFileNumber = Integer.Parse(temp_string)
+        Catch e As Exception
+            TextBox_Data.AppendText("File Order ... ERROR")
+            TextBox_Data.AppendText(vbNewLine)
+            TextBox_Data.AppendText("Stop")
+            TextBox_Data.AppendText(vbNewLine)
+            FileCheck = 0
+            Exit Sub
+        End Try
         ' Equal numbers are allowed and merge a single file.
         If StartFileNumber <= EndFileNumber Then
             TextBox_Data.AppendText("File Order ... OK")

@@ -131,9 +131,11 @@ Public Class RuleTests
     <TestCase("GDL_0009.LOG", "GDL_0002.LOG", "Start File Exists ... ERROR")>
     <TestCase("GDL_0001.LOG", "GDL_0009.LOG", "End File Exists ... ERROR")>
     <TestCase("GDL_0002.LOG", "GDL_0001.LOG", "File Order ... ERROR")>
+    <TestCase("GDL_0001.LOG", "GDL_0002 - Copy.LOG", "File Order ... ERROR")>
     Public Sub WrongChoiceStopsBeforeAnythingIsWritten(firstFile As String, lastFile As String, message As String)
         WriteLog(1, "$GPGGA,1")
         WriteLog(2, "$GPGGA,2")
+        File.Copy(Path.Combine(RawFolder, "GDL_0002.LOG"), Path.Combine(RawFolder, "GDL_0002 - Copy.LOG"))
         Press(Form.Button_LOG, firstFile, lastFile)
         Assert.That(Report(), Does.EndWith(message & vbCrLf & "Stop" & vbCrLf))
         Assert.That(Directory.GetFiles(Output("")), Iz.Empty)
