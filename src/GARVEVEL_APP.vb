@@ -585,8 +585,8 @@ Public Class GARVEVEL_APP
                 For j = 0 To linecount - 1
                     line = sr.ReadLine().Trim()
                     If (line.Trim() <> "") And (line.Trim() <> vbNewLine) Then
-                        ' ParseGPSTxt replaces line with a CSV row only for lines starting with
-                        ' "$". Any other non-blank line is written into the table unchanged.
+                        ' ParseGPSTxt replaces line with a CSV row only for GGA sentences. Any
+                        ' other non-blank line is written into the table unchanged.
                         ParseGPSTxt()
                         sw.WriteLine(line)
                         ' Counts every non-blank line, not only parsed sentences.
@@ -611,15 +611,16 @@ Public Class GARVEVEL_APP
         sw.Close()
     End Sub 'Calls a sub to parse NMMEA data and other calculations, cecks if line is empty or \r\n (windows newline char), and if not writes the line as created by ParseGPSTxt
     ''' <summary>
-    ''' Reads any line starting with "$" using the NMEA GGA field layout, whatever its sentence
-    ''' type: 1 time, 2/3 latitude, 4/5 longitude, 9 altitude, 11 geoid separation. A sentence with
-    ''' fewer than twelve fields throws on index 11 and the merge stops. On success, line is
-    ''' replaced by one row of the TXT table.
+    ''' Reads only GGA sentences ("$" and a two-letter talker before "GGA", such as "$GPGGA"); the
+    ''' other sentence types have another field layout and are left as they are. GGA fields: 1 time,
+    ''' 2/3 latitude, 4/5 longitude, 9 altitude, 11 geoid separation. A sentence with fewer than
+    ''' twelve fields throws on index 11 and the merge stops. On success, line is replaced by one
+    ''' row of the TXT table.
     ''' </summary>
     Public Sub ParseGPSTxt()
 
         line = line.Trim()
-        If (Microsoft.VisualBasic.Left(line, 1) = "$") Then
+        If (Microsoft.VisualBasic.Left(line, 1) = "$") And (Mid(line, 4, 3) = "GGA") Then
             ' StringSplitOptions.None keeps empty fields, so an empty latitude still occupies
             ' index 2 and the later indexes stay aligned with their NMEA positions.
             parse_GPS = line.Split(GPS_parse_separator, StringSplitOptions.None)
@@ -1012,7 +1013,8 @@ Public Class GARVEVEL_APP
     ''' </summary>
     Public Sub ParseGPSKml()
         line = line.Trim()
-        If (Microsoft.VisualBasic.Left(line, 1) = "$") Then
+        kml_check = 0
+        If (Microsoft.VisualBasic.Left(line, 1) = "$") And (Mid(line, 4, 3) = "GGA") Then
             parse_GPS = line.Split(GPS_parse_separator, StringSplitOptions.None)
 
             '************ Parse Latitude and Longitude *************
@@ -1293,7 +1295,8 @@ Public Class GARVEVEL_APP
     ''' </summary>
     Public Sub ParseGPSKml_2D()
         line = line.Trim()
-        If (Microsoft.VisualBasic.Left(line, 1) = "$") Then
+        kml_check = 0
+        If (Microsoft.VisualBasic.Left(line, 1) = "$") And (Mid(line, 4, 3) = "GGA") Then
             parse_GPS = line.Split(GPS_parse_separator, StringSplitOptions.None)
 
             '************ Parse Latitude and Longitude *************
@@ -1629,7 +1632,8 @@ Public Class GARVEVEL_APP
     ''' </summary>
     Public Sub ParseGPSKmz()
         line = line.Trim()
-        If (Microsoft.VisualBasic.Left(line, 1) = "$") Then
+        kml_check = 0
+        If (Microsoft.VisualBasic.Left(line, 1) = "$") And (Mid(line, 4, 3) = "GGA") Then
             parse_GPS = line.Split(GPS_parse_separator, StringSplitOptions.None)
 
             '************ Parse Latitude and Longitude *************
@@ -2003,7 +2007,8 @@ Public Class GARVEVEL_APP
     End Sub
     Public Sub ParseGPSKmz_2D()
         line = line.Trim()
-        If (Microsoft.VisualBasic.Left(line, 1) = "$") Then
+        kml_check = 0
+        If (Microsoft.VisualBasic.Left(line, 1) = "$") And (Mid(line, 4, 3) = "GGA") Then
             parse_GPS = line.Split(GPS_parse_separator, StringSplitOptions.None)
 
             '************ Parse Latitude and Longitude *************
@@ -2336,7 +2341,8 @@ Public Class GARVEVEL_APP
     End Sub
     Public Sub ParseGPSKml_R()
         line = line.Trim()
-        If (Microsoft.VisualBasic.Left(line, 1) = "$") Then
+        kml_check = 0
+        If (Microsoft.VisualBasic.Left(line, 1) = "$") And (Mid(line, 4, 3) = "GGA") Then
             parse_GPS = line.Split(GPS_parse_separator, StringSplitOptions.None)
 
             '************ Parse Latitude and Longitude *************
@@ -2654,7 +2660,8 @@ Public Class GARVEVEL_APP
     End Sub
     Public Sub ParseGPSKmz_R()
         line = line.Trim()
-        If (Microsoft.VisualBasic.Left(line, 1) = "$") Then
+        kml_check = 0
+        If (Microsoft.VisualBasic.Left(line, 1) = "$") And (Mid(line, 4, 3) = "GGA") Then
             parse_GPS = line.Split(GPS_parse_separator, StringSplitOptions.None)
 
             '************ Parse Latitude and Longitude *************

@@ -62,11 +62,12 @@ Public Class CreateTests
         Assert.That(Report(), Does.EndWith("MERGED_0.TXT ... OK" & vbCrLf))
     End Sub
 
-    ' Four fixes 11.119 m apart northward, climbing 2 m then 4 m, with a sentence without a fix
-    ' and a blank line between the third and the fourth.
+    ' Four fixes 11.119 m apart northward, climbing 2 m then 4 m, with an RMC sentence between
+    ' the first and the second, and a sentence without a fix, a blank line and a GSV sentence
+    ' between the third and the fourth.
     Private Sub WriteTrack()
-        WriteLog(1, Gga("123519.000", "4807.0380,N", "01131.0000,E", "545.4", "47.0"), Gga("123519.100", "4807.0440,N", "01131.0000,E", "547.4", "47.0"))
-        WriteLog(2, Gga("123519.200", "4807.0500,N", "01131.0000,E", "551.4", "47.0"), "", NoFix)
+        WriteLog(1, Gga("123519.000", "4807.0380,N", "01131.0000,E", "545.4", "47.0"), "$GPRMC,123519.000,A,4807.0380,N,01131.0000,E,022.4,084.4,230394,003.1,W*6A", Gga("123519.100", "4807.0440,N", "01131.0000,E", "547.4", "47.0"))
+        WriteLog(2, Gga("123519.200", "4807.0500,N", "01131.0000,E", "551.4", "47.0"), "", NoFix, "$GPGSV,3,1,11,03,03,111,00,04,15,270,00,06,01,010,00,13,06,292,00*74")
         WriteLog(3, Gga("123519.400", "4807.0560,N", "01131.0000,E", "551.4", "47.0"))
     End Sub
 
