@@ -121,7 +121,7 @@ Public Class CreateTests
         Dim expected = {StepMetres / 0.1, Step3DMetres / 0.1, StepMetres / 0.01, Step3DMetres / 0.01}
         Dim names = {"2D_Speed", "3D Speed", "2D_ACC", "3D ACC"}
         For n = 0 To 3
-            Assert.That(Double.Parse(data(names(n)).Replace(" m/sec", ""), CultureInfo.InvariantCulture), Iz.EqualTo(expected(n)).Within(0.05 * (1 + n \ 2)), names(n))
+            Assert.That(Double.Parse(data(names(n)).Replace(If(n < 2, " m/sec", " m/sec²"), ""), CultureInfo.InvariantCulture), Iz.EqualTo(expected(n)).Within(0.05 * (1 + n \ 2)), names(n))
         Next
     End Sub
 End Class
