@@ -378,26 +378,17 @@ Public Class GARVEVEL_APP
     ''' <summary>
     ''' Takes the series number from each name by removing "GDL_" and ".LOG" with a case-sensitive
     ''' Replace, so "GDL_0012.LOG" gives 12. Any other leftover text, including a lower-case
-    ''' extension, makes Integer.Parse throw, and the catch reports a file order error.
+    ''' extension, is not a number, and is reported as a file order error.
     ''' </summary>
     Public Sub Check_File_Order()
-        Try
-            temp_string = StartFileName.Replace("GDL_", "")
-            temp_string = temp_string.Replace(".LOG", "")
-            StartFileNumber = Integer.Parse(temp_string)
-            temp_string = EndFileName.Replace("GDL_", "")
-            temp_string = temp_string.Replace(".LOG", "")
-            EndFileNumber = Integer.Parse(temp_string)
-        Catch e As Exception
-            TextBox_Data.AppendText("File Order ... ERROR")
-            TextBox_Data.AppendText(vbNewLine)
-            TextBox_Data.AppendText("Stop")
-            TextBox_Data.AppendText(vbNewLine)
-            FileCheck = 0
-            Exit Sub
-        End Try
+        temp_string = StartFileName.Replace("GDL_", "")
+        temp_string = temp_string.Replace(".LOG", "")
+        Dim start_parsed As Boolean = Integer.TryParse(temp_string, StartFileNumber)
+        temp_string = EndFileName.Replace("GDL_", "")
+        temp_string = temp_string.Replace(".LOG", "")
+        Dim end_parsed As Boolean = Integer.TryParse(temp_string, EndFileNumber)
         ' Equal numbers are allowed and merge a single file.
-        If StartFileNumber <= EndFileNumber Then
+        If start_parsed And end_parsed And StartFileNumber <= EndFileNumber Then
             TextBox_Data.AppendText("File Order ... OK")
             TextBox_Data.AppendText(vbNewLine)
             FileCheck = 1
