@@ -2916,14 +2916,14 @@ Public Class GARVEVEL_APP
         ' read from its original path.
         Dim partUri As New Uri(zipUri, UriKind.Relative)
         ' Every part is recorded with the ZIP media type, whatever the file contains.
-        Dim contentType__1 As String = Net.Mime.MediaTypeNames.Application.Zip
+        Dim contentType As String = Net.Mime.MediaTypeNames.Application.Zip
 
         ' The PackagePart contains the information:
         ' Where to extract the file when it's extracted (partUri)
         ' The type of content stream (MIME type):
         ' The type of compression:
         ' Compress the file (Normal)
-        Dim pkgPart As PackagePart = zip.CreatePart(partUri, contentType__1, CompressionOption.Normal)
+        Dim pkgPart As PackagePart = zip.CreatePart(partUri, contentType, CompressionOption.Normal)
 
         ' Read all of the bytes from the file to add to the archive.
         '      Copy the data to the PackagePart using a stream object
