@@ -1588,14 +1588,12 @@ Public Class GARVEVEL_APP
         ' The bare name is kept for the handler's OK message; the full path goes to Package.Open.
         mergedkmz = KMZFilePath
         KMZFilePath = Directory.GetCurrentDirectory() & "\LOGS\" & mergedkmz
-        Dim sTarget As String
-        sTarget = KMZFilePath
         'Open a compressed package
         Dim zp As Package
         ' The name was chosen as unused, so OpenOrCreate creates a new package.
         ' System.IO.Packaging writes a ZIP that also contains a [Content_Types].xml part.
         ' point.png must be in the current directory; File.ReadAllBytes throws if it is not.
-        zp = Package.Open(sTarget, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        zp = Package.Open(KMZFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
         ' Call the AddToArchive function to add the selected file.
         AddToArchive(zp, FileName)
         ' Add the point icon from the program's folder to the archive
@@ -1973,11 +1971,9 @@ Public Class GARVEVEL_APP
         Next
         mergedkmz = KMZFilePath
         KMZFilePath = Directory.GetCurrentDirectory() & "\LOGS\" & mergedkmz
-        Dim sTarget As String
-        sTarget = KMZFilePath
         'Open a compressed package
         Dim zp As Package
-        zp = Package.Open(sTarget, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        zp = Package.Open(KMZFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
         ' Call the AddToArchive function to add the selected file.
         AddToArchive(zp, FileName)
         ' Add the point icon from the program's folder to the archive
@@ -2625,11 +2621,9 @@ Public Class GARVEVEL_APP
         Next
         mergedkmz = KMZFilePath
         KMZFilePath = Directory.GetCurrentDirectory() & "\LOGS\" & mergedkmz
-        Dim sTarget As String
-        sTarget = KMZFilePath
         'Open a compressed package
         Dim zp As Package
-        zp = Package.Open(sTarget, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        zp = Package.Open(KMZFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
         ' Call the AddToArchive function to add the selected file.
         AddToArchive(zp, FileName)
         ' Add the point icon from the program's folder to the archive
