@@ -805,7 +805,7 @@ Public Class GARVEVEL_APP
 
             '************ 2D and 3D CALCULATIONS *************
             '************ Average the distance and SPEED*************
-            Dim dateFormats As [String]() = {"HHmmss.fff"}
+            Dim dateFormats As String() = {"HHmmss.fff"}
             ' The time field must match HHmmss.fff exactly. "123519.000" parses, but "123519.00"
             ' or an empty field throws FormatException, and the merge loop then stops with
             ' FileCheck 0. Only the time of day is used.
@@ -1771,7 +1771,7 @@ Public Class GARVEVEL_APP
 
             '************ 2D and 3D CALCULATIONS *************
             '************ Average the distance and SPEED*************
-            Dim dateFormats As [String]() = {"HHmmss.fff"}
+            Dim dateFormats As String() = {"HHmmss.fff"}
             ' Same HHmmss.fff rule as ParseGPSTxt; the time feeds the placemark timestamp and its
             ' UTC value.
             temp_date = DateTime.ParseExact(parse_GPS(1), dateFormats, DateTimeFormatInfo.InvariantInfo, DateTimeStyles.None)
@@ -2142,7 +2142,7 @@ Public Class GARVEVEL_APP
 
             '************ 2D and 3D CALCULATIONS *************
             '************ Average the distance and SPEED*************
-            Dim dateFormats As [String]() = {"HHmmss.fff"}
+            Dim dateFormats As String() = {"HHmmss.fff"}
             ' Same HHmmss.fff rule as ParseGPSTxt.
             temp_date = DateTime.ParseExact(parse_GPS(1), dateFormats, DateTimeFormatInfo.InvariantInfo, DateTimeStyles.None)
             If previous_Lat <> 0 And previous_Lon <> 0 And current_Lon <> 0 And current_Lat <> 0 Then
@@ -2799,7 +2799,7 @@ Public Class GARVEVEL_APP
 
             '************ 2D and 3D CALCULATIONS *************
             '************ Average the distance and SPEED*************
-            Dim dateFormats As [String]() = {"HHmmss.fff"}
+            Dim dateFormats As String() = {"HHmmss.fff"}
             ' Same HHmmss.fff rule as ParseGPSTxt.
             temp_date = DateTime.ParseExact(parse_GPS(1), dateFormats, DateTimeFormatInfo.InvariantInfo, DateTimeStyles.None)
             If previous_Lat <> 0 And previous_Lon <> 0 And current_Lon <> 0 And current_Lat <> 0 Then
