@@ -159,11 +159,11 @@ Public Class GARVEVEL_APP
         OpenFileDialog1.Filter = "LOG Files (*.log*)|*.log"
 
         If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            TextBox_FirstFile.Text = Path.GetFileName(OpenFileDialog1.FileName.ToString())
-            StartFileName = Path.GetFileName(OpenFileDialog1.FileName.ToString())
+            TextBox_FirstFile.Text = Path.GetFileName(OpenFileDialog1.FileName)
+            StartFileName = Path.GetFileName(OpenFileDialog1.FileName)
             ' Every file in the series is opened from this folder. The folder of the last file is
             ' used only for its existence check.
-            StartFilePath = Path.GetDirectoryName(OpenFileDialog1.FileName.ToString())
+            StartFilePath = Path.GetDirectoryName(OpenFileDialog1.FileName)
         End If
     End Sub
     Private Sub Button_LastFile_Click(sender As Object, e As EventArgs) Handles Button_LastFile.Click
@@ -174,9 +174,9 @@ Public Class GARVEVEL_APP
         OpenFileDialog2.Filter = "LOG Files (*.log*)|*.log"
 
         If OpenFileDialog2.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            TextBox_LastFile.Text = Path.GetFileName(OpenFileDialog2.FileName.ToString())
-            EndFileName = Path.GetFileName(OpenFileDialog2.FileName.ToString())
-            EndFilePath = Path.GetDirectoryName(OpenFileDialog2.FileName.ToString())
+            TextBox_LastFile.Text = Path.GetFileName(OpenFileDialog2.FileName)
+            EndFileName = Path.GetFileName(OpenFileDialog2.FileName)
+            EndFilePath = Path.GetDirectoryName(OpenFileDialog2.FileName)
         End If
     End Sub
     Private Sub Button_LOG_Click(sender As Object, e As EventArgs) Handles Button_LOG.Click
