@@ -40,7 +40,7 @@ Partial Class GARVEVEL_APP
         Me.TextBox_FirstFile = New System.Windows.Forms.TextBox()
         Me.TextBox_LastFile = New System.Windows.Forms.TextBox()
         Me.Label1 = New System.Windows.Forms.Label()
-        Me.CheckBox_МА = New System.Windows.Forms.CheckBox()
+        Me.CheckBox_MA = New System.Windows.Forms.CheckBox()
         Me.SuspendLayout()
         '
         'ToolTip1
@@ -226,21 +226,21 @@ Partial Class GARVEVEL_APP
         Me.Label1.Text = "BA="
         Me.Label1.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         '
-        'CheckBox_МА
+        'CheckBox_MA
         '
-        Me.CheckBox_МА.AutoSize = True
-        Me.CheckBox_МА.Checked = True
-        Me.CheckBox_МА.CheckState = System.Windows.Forms.CheckState.Checked
-        Me.CheckBox_МА.ForeColor = System.Drawing.SystemColors.GradientInactiveCaption
-        Me.CheckBox_МА.Location = New System.Drawing.Point(392, 188)
-        Me.CheckBox_МА.Name = "CheckBox_МА"
-        Me.CheckBox_МА.RightToLeft = System.Windows.Forms.RightToLeft.Yes
-        Me.CheckBox_МА.Size = New System.Drawing.Size(81, 17)
-        Me.CheckBox_МА.TabIndex = 77
-        Me.CheckBox_МА.Text = "     Average"
-        Me.ToolTip1.SetToolTip(Me.CheckBox_МА, "Will apply a moving average with a window of 3 to coordinates " & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "and additional moving average of " & _
+        Me.CheckBox_MA.AutoSize = True
+        Me.CheckBox_MA.Checked = True
+        Me.CheckBox_MA.CheckState = System.Windows.Forms.CheckState.Checked
+        Me.CheckBox_MA.ForeColor = System.Drawing.SystemColors.GradientInactiveCaption
+        Me.CheckBox_MA.Location = New System.Drawing.Point(392, 188)
+        Me.CheckBox_MA.Name = "CheckBox_MA"
+        Me.CheckBox_MA.RightToLeft = System.Windows.Forms.RightToLeft.Yes
+        Me.CheckBox_MA.Size = New System.Drawing.Size(81, 17)
+        Me.CheckBox_MA.TabIndex = 77
+        Me.CheckBox_MA.Text = "     Average"
+        Me.ToolTip1.SetToolTip(Me.CheckBox_MA, "Will apply a moving average with a window of 3 to coordinates " & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "and additional moving average of " & _
         "2 to speed. ")
-        Me.CheckBox_МА.UseVisualStyleBackColor = True
+        Me.CheckBox_MA.UseVisualStyleBackColor = True
         '
         'GARVEVEL_APP
         '
@@ -248,7 +248,7 @@ Partial Class GARVEVEL_APP
         Me.AutoSizeMode = System.Windows.Forms.AutoSizeMode.GrowAndShrink
         Me.BackColor = System.Drawing.Color.Navy
         Me.ClientSize = New System.Drawing.Size(476, 212)
-        Me.Controls.Add(Me.CheckBox_МА)
+        Me.Controls.Add(Me.CheckBox_MA)
         Me.Controls.Add(Me.TextBox_BasicAltitude)
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.Button_KMZ_R)
@@ -291,6 +291,6 @@ Partial Class GARVEVEL_APP
     Friend WithEvents Button_KML_R As System.Windows.Forms.Button
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents TextBox_BasicAltitude As System.Windows.Forms.TextBox
-    Friend WithEvents CheckBox_МА As System.Windows.Forms.CheckBox
+    Friend WithEvents CheckBox_MA As System.Windows.Forms.CheckBox
 
 End Class

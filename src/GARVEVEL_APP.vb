@@ -677,7 +677,7 @@ Public Class GARVEVEL_APP
 
 
             '************ Average the Latitude and Longitude *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 ' moving average of 3 to reduce noise
                 lon_buffer_counter2 = lon_buffer_counter1
                 lon_buffer_counter1 = lon_buffer_counter0
@@ -813,7 +813,7 @@ Public Class GARVEVEL_APP
             ' Smoothing here runs on speeds already computed from averaged positions. It then
             ' averages each speed with the previous one: 20 and 30 m/s give 25.
             If previous_Lat <> 0 And previous_Lon <> 0 And current_Lon <> 0 And current_Lat <> 0 Then
-                If CheckBox_МА.Checked = True Then
+                If CheckBox_MA.Checked = True Then
                     If buffer_counter = 0 Then
                         previous0_D2_distance = D2_distance
                         previous0_D3_distance = D3_distance
@@ -1048,7 +1048,7 @@ Public Class GARVEVEL_APP
 
 
             '************ Average the Latitude and Longitude *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 ' moving average of 3 to reduce noise
                 lon_buffer_counter2 = lon_buffer_counter1
                 lon_buffer_counter1 = lon_buffer_counter0
@@ -1107,7 +1107,7 @@ Public Class GARVEVEL_APP
                 End If
             End If
             '************ Average the Latitude and Longitude END *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 If buffer_counter = 0 Then
                     previous0_D2_distance = D2_distance
                     previous0_D3_distance = D3_distance
@@ -1331,7 +1331,7 @@ Public Class GARVEVEL_APP
 
 
             '************ Average the Latitude and Longitude *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 ' moving average of 3 to reduce noise
                 lon_buffer_counter2 = lon_buffer_counter1
                 lon_buffer_counter1 = lon_buffer_counter0
@@ -1388,7 +1388,7 @@ Public Class GARVEVEL_APP
                 End If
             End If
             '************ Average the Latitude and Longitude END *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 If buffer_counter = 0 Then
                     previous0_D2_distance = D2_distance
                     previous0_D3_distance = D3_distance
@@ -1671,7 +1671,7 @@ Public Class GARVEVEL_APP
 
 
             '************ Average the Latitude and Longitude *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 ' moving average of 3 to reduce noise
                 lon_buffer_counter2 = lon_buffer_counter1
                 lon_buffer_counter1 = lon_buffer_counter0
@@ -1776,7 +1776,7 @@ Public Class GARVEVEL_APP
             ' UTC value.
             temp_date = DateTime.ParseExact(parse_GPS(1), dateFormats, DateTimeFormatInfo.InvariantInfo, DateTimeStyles.None)
             If previous_Lat <> 0 And previous_Lon <> 0 And current_Lon <> 0 And current_Lat <> 0 Then
-                If CheckBox_МА.Checked = True Then
+                If CheckBox_MA.Checked = True Then
                     If buffer_counter = 0 Then
                         previous0_D2_distance = D2_distance
                         previous0_D3_distance = D3_distance
@@ -2044,7 +2044,7 @@ Public Class GARVEVEL_APP
 
 
             '************ Average the Latitude and Longitude *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 ' moving average of 3 to reduce noise
                 lon_buffer_counter2 = lon_buffer_counter1
                 lon_buffer_counter1 = lon_buffer_counter0
@@ -2146,7 +2146,7 @@ Public Class GARVEVEL_APP
             ' Same HHmmss.fff rule as ParseGPSTxt.
             temp_date = DateTime.ParseExact(parse_GPS(1), dateFormats, DateTimeFormatInfo.InvariantInfo, DateTimeStyles.None)
             If previous_Lat <> 0 And previous_Lon <> 0 And current_Lon <> 0 And current_Lat <> 0 Then
-                If CheckBox_МА.Checked = True Then
+                If CheckBox_MA.Checked = True Then
                     If buffer_counter = 0 Then
                         previous0_D2_distance = D2_distance
                         previous0_D3_distance = D3_distance
@@ -2381,7 +2381,7 @@ Public Class GARVEVEL_APP
 
 
             '************ Average the Latitude and Longitude *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 ' moving average of 3 to reduce noise
                 lon_buffer_counter2 = lon_buffer_counter1
                 lon_buffer_counter1 = lon_buffer_counter0
@@ -2439,7 +2439,7 @@ Public Class GARVEVEL_APP
                 End If
             End If
             '************ Average the Latitude and Longitude END *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 If buffer_counter = 0 Then
                     previous0_D2_distance = D2_distance
                     previous0_D3_distance = D3_distance
@@ -2701,7 +2701,7 @@ Public Class GARVEVEL_APP
 
 
             '************ Average the Latitude and Longitude *************
-            If CheckBox_МА.Checked = True Then
+            If CheckBox_MA.Checked = True Then
                 ' moving average of 3 to reduce noise
                 lon_buffer_counter2 = lon_buffer_counter1
                 lon_buffer_counter1 = lon_buffer_counter0
@@ -2803,7 +2803,7 @@ Public Class GARVEVEL_APP
             ' Same HHmmss.fff rule as ParseGPSTxt.
             temp_date = DateTime.ParseExact(parse_GPS(1), dateFormats, DateTimeFormatInfo.InvariantInfo, DateTimeStyles.None)
             If previous_Lat <> 0 And previous_Lon <> 0 And current_Lon <> 0 And current_Lat <> 0 Then
-                If CheckBox_МА.Checked = True Then
+                If CheckBox_MA.Checked = True Then
                     If buffer_counter = 0 Then
                         previous0_D2_distance = D2_distance
                         previous0_D3_distance = D3_distance

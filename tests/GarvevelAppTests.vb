@@ -43,7 +43,7 @@ Public Class CreateTests
 
     <Test>
     Public Sub CreateTxtTabulatesPositionsAltitudesAndMotion()
-        Form.CheckBox_МА.Checked = False
+        Form.CheckBox_MA.Checked = False
         Form.TextBox_BasicAltitude.Text = "300"
         WriteLog(1, Gga("123519.000", "3352.1280,S", "15112.6000,W", "350.0", "20.0"), Gga("123519.100", "3352.1340,S", "15112.6000,W", "352.0", "20.0"))
         WriteLog(2, Gga("123519.200", "3352.1400,S", "15112.6000,W", "356.0", "20.0"))
@@ -80,7 +80,7 @@ Public Class CreateTests
     <TestCase("Button_KML_G", "MERGED_2D_0.KML", "clampToGround", 0)>
     <TestCase("Button_KML_R", "MERGED_3DR_0.KML", "relativeToGround", 500)>
     Public Sub CreateKmlWritesOneTupleForEachFix(button As String, name As String, mode As String, basicAltitude As Double)
-        Form.CheckBox_МА.Checked = False
+        Form.CheckBox_MA.Checked = False
         Form.TextBox_BasicAltitude.Text = basicAltitude.ToString()
         WriteTrack()
         Press(Form.Controls(button), "GDL_0001.LOG", "GDL_0003.LOG")
@@ -94,7 +94,7 @@ Public Class CreateTests
     <TestCase("Button_KMZ_G", "MERGED_2D_0", "clampToGround", 0, "504.40")>
     <TestCase("Button_KMZ_R", "MERGED_3DR_0", "relativeToGround", 500, "51.40")>
     Public Sub CreateKmzPacksTrackPointsAndIcon(button As String, name As String, mode As String, basicAltitude As Double, thirdHeight As String)
-        Form.CheckBox_МА.Checked = False
+        Form.CheckBox_MA.Checked = False
         Form.TextBox_BasicAltitude.Text = basicAltitude.ToString()
         WriteTrack()
         Press(Form.Controls(button), "GDL_0001.LOG", "GDL_0003.LOG")
@@ -183,7 +183,7 @@ Public Class RuleTests
     <TestCase(True, New Double() {10, 10.5, 11, 12})>
     <TestCase(False, New Double() {10, 11, 12, 13})>
     Public Sub AverageBoxSmoothsPositions(average As Boolean, longitudes As Double())
-        Form.CheckBox_МА.Checked = average
+        Form.CheckBox_MA.Checked = average
         WriteLog(1, {"01000.0000,E", "01100.0000,E", "01200.0000,E", "01300.0000,E"}.Select(Function(lon, n) Gga("12351" & n & ".000", "4807.0380,N", lon, "545.4", "47.0")).ToArray())
         Press(Form.Button_KML, "GDL_0001.LOG", "GDL_0001.LOG")
         Dim written = Tuples(XDocument.Load(Output("MERGED_3D_0.KML")).Descendants(KmlNs + "coordinates").Single())
@@ -193,7 +193,7 @@ Public Class RuleTests
     <Test>
     Public Sub StandingStillGivesZeroMotion()
         ' At 33° 52.1340' S the cosine law's sum for two coinciding points rounds above 1.
-        Form.CheckBox_МА.Checked = False
+        Form.CheckBox_MA.Checked = False
         WriteLog(20, Enumerable.Range(0, 5).Select(Function(n) Gga("123519." & n & "00", "3352.1340,S", "15112.5520,W", "35.0", "47.0")).ToArray())
         Press(Form.Button_TXT, "GDL_0020.LOG", "GDL_0020.LOG")
         Dim rows = File.ReadAllLines(Output("MERGED_0.TXT")).Skip(1).ToArray()
@@ -204,7 +204,7 @@ Public Class RuleTests
     <TestCase("Button_KML", "MERGED_3D_0.KML")>
     <TestCase("Button_KMZ", "MERGED_3D_0.KMZ")>
     Public Sub EmptyFileEndsTheSeriesAndTheTrackIsFinished(button As String, name As String)
-        Form.CheckBox_МА.Checked = False
+        Form.CheckBox_MA.Checked = False
         WriteLog(30, Gga("123519.000", "4807.0380,N", "01131.0000,E", "545.4", "47.0"), Gga("123519.100", "4807.0440,N", "01131.0000,E", "547.4", "47.0"))
         WriteLog(31)
         WriteLog(32, Gga("123519.200", "4807.0500,N", "01131.0000,E", "551.4", "47.0"))
